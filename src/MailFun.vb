@@ -523,9 +523,7 @@ Public Class MailFun
         End With
         Dim fs As System.IO.StreamWriter = Nothing
         Try
-            ' Nothing is written unless an SmtpClient is passed, so WriteLog(MailMessage) on its
-            ' own writes no file.
-            If fleLogFile <> Nothing AndAlso parSmptSrv IsNot Nothing Then
+            If fleLogFile <> Nothing Then
                 Try
                     ' True appends to an existing file and creates the file when it is missing.
                     fs = New System.IO.StreamWriter(fleLogFile, True)
