@@ -253,7 +253,7 @@ Public Class MailFun
             End If
             ' Attachment opens the file here, so a missing or unreadable file fails at this point.
             ' The failure is rethrown as a plain Exception that carries only the message.
-            Attachment = New Attachment(FullFilePath)
+            Attachment = New Attachment(FullFilePath) With {.Name = FileName}
             If parInlineFlag Then
                 Attachment.ContentDisposition.Inline = True
                 Attachment.ContentDisposition.DispositionType = "inline"
