@@ -211,7 +211,7 @@ Public Class MailHelper
                         .Bcc.Add(objItemBCC)
                     Next
                 End If
-                .ReplyTo = objDefMailAddrReply
+                If objDefMailAddrReply IsNot Nothing Then .ReplyTo = objDefMailAddrReply
                 If (objDefMailAttachment IsNot Nothing) AndAlso (objDefMailAttachment.Count > 0) Then
                     For Each objItemBCC As Attachment In objDefMailAttachment
                         .Attachments.Add(objItemBCC)
