@@ -1,6 +1,3 @@
-Imports MyEMailTools
-Imports MyEMailTools.EnumFun
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class MailFunTests

@@ -1,7 +1,3 @@
-Imports MyEMailTools
-Imports MyEMailTools.EnumFun
-Imports netDumbster.smtp
-
 ''' <summary>
 ''' Sends through netDumbster on 127.0.0.1 and the port that App.config's mailSettings name.
 ''' </summary>
