@@ -211,9 +211,8 @@ Public Class MailFun
             Dim EMailAttachments As New List(Of Attachment)
             If parFullFilePath <> Nothing Then
                 parFullFilePath = parFullFilePath.Replace(";", ",")
-                ' Unlike address lists, an empty piece is not skipped here. A piece left by a
-                ' trailing ";" reaches Attachment and makes the whole call throw.
-                Dim arrPath() As String = parFullFilePath.Split(",")
+                ' As in address lists, the empty piece left by a trailing ";" is skipped.
+                Dim arrPath() As String = parFullFilePath.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
                 For Each strPath As String In arrPath
                     Dim EMailAttachment As Attachment = GetEMailAttachment(strPath, parInlineFlag)
                     If EMailAttachment IsNot Nothing Then

@@ -52,7 +52,7 @@ Public Class MailFunTests
     <Fact>
     Public Sub FilePathsBecomeAttachments()
         Dim first As String = TempFile("one"), second As String = TempFile("two")
-        Dim atts As List(Of Attachment) = MailFun.GetEMailAttachments(first & ";" & second, False)
+        Dim atts As List(Of Attachment) = MailFun.GetEMailAttachments(first & ";" & second & ";", False)
         Assert.Equal({System.IO.Path.GetFileName(first), System.IO.Path.GetFileName(second)}, atts.Select(Function(a) a.Name))
         Assert.Equal("two", ReadAll(atts(1)))
         Assert.Equal("attachment", atts(0).ContentDisposition.DispositionType)
