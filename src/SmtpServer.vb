@@ -90,9 +90,7 @@ Public Class SmtpServer
 
 #Region " GetSmtpClient"
     Public Shared Function GetSmtpClient(ByVal parHostName As String) As SmtpClient
-        ' Port 25, no SSL and a 2000 ms timeout. Because Credentials is set after
-        ' UseDefaultCredentials is True, the empty NetworkCredential replaces the default
-        ' credentials.
+        ' Port 25, no SSL, the process's default credentials and a 2000 ms timeout.
         Return GetSmtpClient(parHostName, 25, "", "", True, False, 2000)
     End Function
     Public Shared Function GetSmtpClient(ByVal parHostName As String, _
@@ -108,7 +106,8 @@ Public Class SmtpServer
             .Port = parPortNo
             .EnableSsl = parEnablesSSL
             .UseDefaultCredentials = parUseDefCredentials
-            .Credentials = New System.Net.NetworkCredential(parUserName, parUserPass)
+            ' The account is attached only without default credentials, which it would replace.
+            If parUseDefCredentials = False Then .Credentials = New System.Net.NetworkCredential(parUserName, parUserPass)
             If parTimeOut > 0 Then .Timeout = parTimeOut '//逾時設定
         End With
         Return tmpSmtp
