@@ -130,10 +130,12 @@ Public Class SmtpHelper
             .Port = intDefPortNo
             .EnableSsl = bolDefEnableSsl
             .DeliveryMethod = objDefDeliveryMethod
-            ' Credentials is assigned after UseDefaultCredentials, so this NetworkCredential
-            ' replaces the default credentials that True would install.
+            ' A user name or password that is set replaces the default credentials that True
+            ' installs. With neither set, True keeps the default credentials.
             .UseDefaultCredentials = bolUseDefaultCredentials
-            .Credentials = New System.Net.NetworkCredential(strDefSmtpUserName, strDefSmtpPassWord)
+            If bolUseDefaultCredentials = False OrElse strDefSmtpUserName <> Nothing OrElse strDefSmtpPassWord <> Nothing Then
+                .Credentials = New System.Net.NetworkCredential(strDefSmtpUserName, strDefSmtpPassWord)
+            End If
             .Timeout = intDefSmptTimeOut '//逾時設定
         End With
     End Sub
