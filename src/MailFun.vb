@@ -248,7 +248,7 @@ Public Class MailFun
             FullFilePath = Mid(parFullFilePath, intCopySS + 2, intLen).Trim
             FileName = parFullFilePath.Replace("<", "").Replace(">", "").Replace(FullFilePath, "").Trim
             If FileName & "" = "" Then
-                FileName = System.IO.Path.GetFileName(parFullFilePath)
+                FileName = System.IO.Path.GetFileName(FullFilePath)
             End If
             ' Attachment opens the file here, so a missing or unreadable file fails at this point.
             ' The failure is rethrown as a plain Exception that carries only the message.

@@ -68,6 +68,7 @@ Public Class MailFunTests
         Dim att As Attachment = MailFun.GetEMailAttachments("Quarterly report.csv<" & path & ">", False).Single()
         Assert.Equal("Quarterly report.csv", att.Name)
         Assert.Equal("a,b", ReadAll(att))
+        Assert.Equal(System.IO.Path.GetFileName(path), MailFun.GetEMailAttachment("<" & path & ">", False).Name)
     End Sub
 
     <Fact>
