@@ -28,6 +28,7 @@ Public Class MailTool
         Catch ex As Exception
             Throw ex
         Finally
+            objSmtp.Dispose()
             objSmtp = Nothing
         End Try
     End Sub
@@ -51,6 +52,7 @@ Public Class MailTool
         Catch ex As Exception
             Throw ex
         Finally
+            objSmtp.Dispose()
             objSmtp = Nothing
             ' Disposing the helper disposes objMailMsg as well, so it must stay after the send.
             oMail.Dispose()
@@ -63,10 +65,11 @@ Public Class MailTool
     ''' it are not sent.
     ''' </summary>
     Public Overloads Shared Sub SendMail(ByVal parMailMsgList As List(Of System.Net.Mail.MailMessage))
-        Dim objSmtp As New System.Net.Mail.SmtpClient
-        For Each objMailMsg As System.Net.Mail.MailMessage In parMailMsgList
-            SendMail(objMailMsg, objSmtp)
-        Next
+        Using objSmtp As New System.Net.Mail.SmtpClient
+            For Each objMailMsg As System.Net.Mail.MailMessage In parMailMsgList
+                SendMail(objMailMsg, objSmtp)
+            Next
+        End Using
     End Sub
 
     Public Overloads Shared Sub SendMail(ByVal parMailMsgList As List(Of System.Net.Mail.MailMessage), _
