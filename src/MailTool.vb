@@ -93,8 +93,14 @@ Public Class MailTool
     End Sub
 
     Public Shared Sub SendMailAsyncCallBack(ByVal isr As System.IAsyncResult)
-        ' Errors from the background batch are not passed back to the caller of SendMailAsync.
+        ' EndInvoke ends the batch. Its errors are not passed back to the caller of SendMailAsync,
+        ' so they are written to the mail log.
         Dim objDlg As dlg_SendMailAsync = CType(isr.AsyncState, dlg_SendMailAsync)
+        Try
+            objDlg.EndInvoke(isr)
+        Catch ex As Exception
+            MailFun.WriteLog(ex.Message)
+        End Try
     End Sub
 #End Region
 
