@@ -170,6 +170,7 @@ Public Class SmtpHelper
                 ' Afterwards SendMail and GetSmtpClient have no client to use.
                 .ServicePoint.MaxIdleTime = 1
                 .Timeout = 1
+                .Dispose()
 
                 objSmtp = Nothing
             End With
