@@ -207,8 +207,8 @@ Public Class MailFun
     ''' <param name="parFullFilePath">郵件附件路徑字串</param>
     ''' <returns>郵件附件集合</returns>
     Public Shared Function GetEMailAttachments(ByVal parFullFilePath As String, ByVal parInlineFlag As Boolean) As List(Of Attachment)
+        Dim EMailAttachments As New List(Of Attachment)
         Try
-            Dim EMailAttachments As New List(Of Attachment)
             If parFullFilePath <> Nothing Then
                 parFullFilePath = parFullFilePath.Replace(";", ",")
                 ' As in address lists, the empty piece left by a trailing ";" is skipped.
@@ -222,6 +222,10 @@ Public Class MailFun
             End If
             Return EMailAttachments
         Catch ex As Exception
+            ' The files already opened are closed before the failure is passed on.
+            For Each EMailAttachment As Attachment In EMailAttachments
+                EMailAttachment.Dispose()
+            Next
             Throw ex
         End Try
     End Function
