@@ -181,6 +181,8 @@ Public Class MailFun
         Dim strAddr As String = ""
         If parEMailAddr IsNot Nothing Then
             For Each oEMailAddr As MailAddress In parEMailAddr
+                ' Separated by ";", so GetEMailAddrs parses the string back.
+                If strAddr <> "" Then strAddr &= ";"
                 strAddr &= GetEMailAddr(oEMailAddr)
             Next
         End If
@@ -195,6 +197,8 @@ Public Class MailFun
         Dim strAddr As String = ""
         If parEMailAddr IsNot Nothing Then
             For Each oEMailAddr As MailAddress In parEMailAddr
+                ' Separated by ";", so GetEMailAddrs parses the string back.
+                If strAddr <> "" Then strAddr &= ";"
                 strAddr &= GetEMailAddr(oEMailAddr)
             Next
         End If

@@ -42,9 +42,9 @@ Public Class MailFunTests
         Assert.Equal({"ann@example.com", "bob@example.com", "cy@example.com"}, addrs.Select(Function(a) a.Address))
         Assert.Equal("Ann", addrs(0).DisplayName)
         Assert.Equal("Ann<ann@example.com>", MailFun.GetEMailAddr(addrs(0)))
-        Assert.Equal("Ann<ann@example.com><bob@example.com><cy@example.com>", MailFun.GetEMailAddr(addrs))
+        Assert.Equal("Ann<ann@example.com>;<bob@example.com>;<cy@example.com>", MailFun.GetEMailAddr(addrs))
         Dim collection As New MailAddressCollection From {addrs(0), addrs(1)}
-        Assert.Equal("Ann<ann@example.com><bob@example.com>", MailFun.GetEMailAddr(collection))
+        Assert.Equal("Ann<ann@example.com>;<bob@example.com>", MailFun.GetEMailAddr(collection))
         Assert.Empty(MailFun.GetEMailAddrs(Nothing))
         Assert.Throws(Of Exception)(Function() MailFun.GetEMailAddr("Ann<not an address>"))
     End Sub

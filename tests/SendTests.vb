@@ -68,7 +68,7 @@ Public Class SendTests
         Dim log As String = File.ReadAllText(MailFunTests.LogPath)
         Assert.Contains("HostName=127.0.0.1", log)
         Assert.Contains("PortNo=" & Port, log)
-        Assert.Contains("<a@example.com>B<b@example.com>", log)
+        Assert.Contains("<a@example.com>;B<b@example.com>", log)
         Assert.Contains("主旨=Strings", log)
     End Sub
 
