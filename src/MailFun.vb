@@ -299,9 +299,9 @@ Public Class MailFun
             Else
                 parFileExtension = ".txt"
             End If
-            ' The content type is text/plain for every extension. Only the file name carries the
-            ' extension.
-            Dim oMailAttachhment As New Attachment(objMemoryStream, parFileName & parFileExtension, "text/plain")
+            ' The content type follows the extension: ".txt" is text/plain and ".pdf" is
+            ' application/pdf.
+            Dim oMailAttachhment As New Attachment(objMemoryStream, parFileName & parFileExtension, System.Web.MimeMapping.GetMimeMapping(parFileName & parFileExtension))
             If parInlineFlag Then
                 oMailAttachhment.ContentDisposition.Inline = True
                 oMailAttachhment.ContentDisposition.DispositionType = "inline"
