@@ -35,9 +35,9 @@ Public Class MailFun
     ''' <param name="parValue">設定檔的郵件內容是否為HTML格式</param>
     ''' <returns>郵件內容是否為HTML格式</returns>
     Public Shared Function GetEMailContentFormat(ByVal parValue As String) As EnumFun.BodyFormat
-        ' "1" or "true" in any letter case means HTML, and anything else means text. A Nothing
-        ' value throws at ToLower.
-        If parValue = "1" OrElse parValue.ToLower() = "True".ToLower() Then
+        ' "1" or "true" in any letter case means HTML, and anything else means text, Nothing
+        ' (a missing setting) included.
+        If parValue = "1" OrElse (parValue & "").ToLower() = "True".ToLower() Then
             Return EnumFun.BodyFormat.HTML
         Else
             Return EnumFun.BodyFormat.Text
