@@ -213,8 +213,8 @@ Public Class MailHelper
                 End If
                 If objDefMailAddrReply IsNot Nothing Then .ReplyTo = objDefMailAddrReply
                 If (objDefMailAttachment IsNot Nothing) AndAlso (objDefMailAttachment.Count > 0) Then
-                    For Each objItemBCC As Attachment In objDefMailAttachment
-                        .Attachments.Add(objItemBCC)
+                    For Each objItemAttachment As Attachment In objDefMailAttachment
+                        .Attachments.Add(objItemAttachment)
                     Next
                 End If
 
