@@ -301,15 +301,15 @@ Public Class MailFun
             End If
             ' The content type follows the extension: ".txt" is text/plain and ".pdf" is
             ' application/pdf.
-            Dim oMailAttachhment As New Attachment(objMemoryStream, parFileName & parFileExtension, System.Web.MimeMapping.GetMimeMapping(parFileName & parFileExtension))
+            Dim oMailAttachment As New Attachment(objMemoryStream, parFileName & parFileExtension, System.Web.MimeMapping.GetMimeMapping(parFileName & parFileExtension))
             If parInlineFlag Then
-                oMailAttachhment.ContentDisposition.Inline = True
-                oMailAttachhment.ContentDisposition.DispositionType = "inline"
+                oMailAttachment.ContentDisposition.Inline = True
+                oMailAttachment.ContentDisposition.DispositionType = "inline"
             Else
-                oMailAttachhment.ContentDisposition.Inline = False
-                oMailAttachhment.ContentDisposition.DispositionType = "attachment"
+                oMailAttachment.ContentDisposition.Inline = False
+                oMailAttachment.ContentDisposition.DispositionType = "attachment"
             End If
-            Return oMailAttachhment
+            Return oMailAttachment
         Catch ex As Exception
             Throw ex
         Finally
