@@ -243,17 +243,17 @@ Public Class MailFun
             Dim Attachment As Attachment
             Dim FullFilePath As String = ""
             Dim FileName As String = ""
-            Dim intCopySS As Integer = parFullFilePath.IndexOf("<")
-            Dim intCopyES As Integer = parFullFilePath.IndexOf(">")
+            Dim intSS As Integer = parFullFilePath.IndexOf("<")
+            Dim intES As Integer = parFullFilePath.IndexOf(">")
             Dim intLen As Integer
-            If intCopyES = -1 OrElse intCopyES < intCopySS Then
+            If intES = -1 OrElse intES < intSS Then
                 intLen = Len(parFullFilePath)
             Else
-                intLen = intCopyES - intCopySS - 1
+                intLen = intES - intSS - 1
             End If
             ' The path is the text inside "<" and ">", so "Report<C:\a.pdf>" uses "C:\a.pdf".
             ' Without brackets the whole string is the path.
-            FullFilePath = Mid(parFullFilePath, intCopySS + 2, intLen).Trim
+            FullFilePath = Mid(parFullFilePath, intSS + 2, intLen).Trim
             FileName = parFullFilePath.Replace("<", "").Replace(">", "").Replace(FullFilePath, "").Trim
             If FileName & "" = "" Then
                 FileName = System.IO.Path.GetFileName(FullFilePath)
