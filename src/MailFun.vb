@@ -350,8 +350,7 @@ Public Class MailFun
                                               , ByVal parFileName As String, ByVal parFileExtension As String _
                                               , ByVal parInlineFlag As Boolean) As Attachment
         ' UTF8.GetBytes writes no byte-order mark, so the attachment holds only the text bytes.
-        Dim Attachment() As Byte = System.Text.Encoding.UTF8.GetBytes(parAttchmentContent)
-        Return GetEMailAttachment(Attachment, parFileName, parFileExtension, parInlineFlag)
+        Return GetEMailAttachment(System.Text.Encoding.UTF8.GetBytes(parAttchmentContent), parFileName, parFileExtension, parInlineFlag)
     End Function
     ''' <summary>
     ''' 將資料轉成郵件附件
@@ -366,8 +365,7 @@ Public Class MailFun
                                                , ByVal parInlineFlag As Boolean) As List(Of Attachment)
         Try
             Dim EMailAttachments As New List(Of Attachment)
-            Dim Attachment() As Byte = System.Text.Encoding.UTF8.GetBytes(parAttchmentContent)
-            Dim objAttachment As Attachment = GetEMailAttachment(Attachment, parFileName, parFileExtension, parInlineFlag)
+            Dim objAttachment As Attachment = GetEMailAttachment(System.Text.Encoding.UTF8.GetBytes(parAttchmentContent), parFileName, parFileExtension, parInlineFlag)
             If objAttachment IsNot Nothing Then
                 EMailAttachments.Add(objAttachment)
             End If
@@ -427,10 +425,10 @@ Public Class MailFun
             ' The row must have attContent, attNo, attFileName and attExtension columns. A DBNull
             ' attContent yields Nothing, and the list overloads skip it.
             If IsDBNull(parRow("attContent")) = False Then
-                Dim Attachment() As Byte = parRow("attContent")
+                Dim arrContent() As Byte = parRow("attContent")
                 ' For example, attNo 7, attFileName "Quote" and attExtension "pdf" give
                 ' "7_Quote.pdf".
-                objAttachment = GetEMailAttachment(Attachment, parRow("attNo") & "_" & parRow("attFileName"), parRow("attExtension"), parInlineFlag)
+                objAttachment = GetEMailAttachment(arrContent, parRow("attNo") & "_" & parRow("attFileName"), parRow("attExtension"), parInlineFlag)
             End If
             Return objAttachment
         Catch ex As Exception
