@@ -472,11 +472,11 @@ Public Class MailFun
                 End Try
             End If
             If LogFilePath <> "" Then
-                Dim LogFile_File = New System.IO.FileInfo(LogFilePath)
+                Dim LogFileInfo = New System.IO.FileInfo(LogFilePath)
                 ' Getting the path also deletes a log larger than 2 × 1,024,000 = 2,048,000 bytes,
                 ' so any write may start a new file.
-                If LogFile_File.Exists AndAlso LogFile_File.Length / 1024000 > 2 Then
-                    LogFile_File.Delete()
+                If LogFileInfo.Exists AndAlso LogFileInfo.Length / 1024000 > 2 Then
+                    LogFileInfo.Delete()
                 End If
             End If
         End If
