@@ -20,7 +20,7 @@ Public Class SmtpHelper
     Private strDefSmtpUserName As String
     Private strDefSmtpPassWord As String
 
-    Private intDefSmptTimeOut As Integer = 100000
+    Private intDefSmtpTimeOut As Integer = 100000
     Private objDefDeliveryMethod As SmtpDeliveryMethod = SmtpDeliveryMethod.Network
     Private bolReadySmtpFlag As Boolean = False
 #End Region
@@ -110,10 +110,10 @@ Public Class SmtpHelper
     End Property
     Public Property SmtpTimeOut() As Integer
         Get
-            Return intDefSmptTimeOut
+            Return intDefSmtpTimeOut
         End Get
         Set(ByVal value As Integer)
-            intDefSmptTimeOut = value
+            intDefSmtpTimeOut = value
         End Set
     End Property
 
@@ -136,7 +136,7 @@ Public Class SmtpHelper
             If bolUseDefaultCredentials = False OrElse strDefSmtpUserName <> Nothing OrElse strDefSmtpPassWord <> Nothing Then
                 .Credentials = New System.Net.NetworkCredential(strDefSmtpUserName, strDefSmtpPassWord)
             End If
-            .Timeout = intDefSmptTimeOut '//逾時設定
+            .Timeout = intDefSmtpTimeOut '//逾時設定
         End With
     End Sub
 
