@@ -89,7 +89,7 @@ Public Class MailTool
         Dim objCB As New AsyncCallback(AddressOf SendMailAsyncCallBack)
         ' Runs the batch on a thread-pool thread and returns at once. Leave the list and its
         ' messages unchanged until the batch ends.
-        Dim objIAR As System.IAsyncResult = objDLG.BeginInvoke(parMailMsgList, objCB, objDLG)
+        objDLG.BeginInvoke(parMailMsgList, objCB, objDLG)
     End Sub
 
     Public Shared Sub SendMailAsyncCallBack(ByVal isr As System.IAsyncResult)
