@@ -504,7 +504,6 @@ Public Class MailFun
     ''' <param name="parSmptSrv">電子郵件物件</param>
     Public Shared Sub WriteLog(ByRef parMailMessage As MailMessage, ByVal parSmptSrv As SmtpClient)
         Dim fleLogFile As String = GetMailLogFilePath()
-        Dim strLog As String = ""
         Dim sbrLog As New System.Text.StringBuilder
         With sbrLog
             .Append("===執行時間==" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "=============" & vbCrLf)
@@ -522,9 +521,7 @@ Public Class MailFun
                 .Append("密件副本：" & GetEMailAddr(parMailMessage.Bcc) & vbCrLf)
                 .Append("主旨=" & parMailMessage.Subject & vbCrLf)
             End If
-            ' The closing rule is kept in strLog and appended after the builder text when the
-            ' entry is written.
-            strLog &= "==================================================" & vbCrLf & vbCrLf
+            .Append("==================================================" & vbCrLf & vbCrLf)
         End With
         Dim fs As System.IO.StreamWriter = Nothing
         Try
@@ -542,7 +539,7 @@ Public Class MailFun
                     System.IO.File.Delete(fleLogFile)
                     fs = New System.IO.StreamWriter(fleLogFile, True)
                 End Try
-                fs.Write(sbrLog.ToString() & strLog)
+                fs.Write(sbrLog.ToString())
                 fs.Close()
             End If
         Catch ex As Exception
