@@ -37,7 +37,7 @@ Public Class MailFun
     Public Shared Function GetEMailContentFormat(ByVal parValue As String) As EnumFun.BodyFormat
         ' "1" or "true" in any letter case means HTML, and anything else means text, Nothing
         ' (a missing setting) included.
-        If parValue = "1" OrElse (parValue & "").ToLower() = "True".ToLower() Then
+        If parValue = "1" OrElse (parValue & "").ToLower() = "true" Then
             Return EnumFun.BodyFormat.HTML
         Else
             Return EnumFun.BodyFormat.Text
