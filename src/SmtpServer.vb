@@ -78,7 +78,7 @@ Public Class SmtpServer
                 ' In VB string comparison Nothing equals "", so both tests mean non-empty. If
                 ' either is empty, no credentials are attached and the client connects without
                 ' logging in.
-                If (parUserName > Nothing) AndAlso (parUserPass <> Nothing) Then
+                If (parUserName <> Nothing) AndAlso (parUserPass <> Nothing) Then
                     .Credentials = New System.Net.NetworkCredential(parUserName, parUserPass)
                 End If
             End If
