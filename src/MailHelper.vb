@@ -180,7 +180,7 @@ Public Class MailHelper
 
 #End Region
 
-#Region "GetMailInsance area"
+#Region "GetMailInstance area"
     ''' <summary>
     ''' Validates, then copies every field into the message. Each call adds the lists to the same
     ''' MailMessage again, so a second call repeats recipients and attachments. Call it once per
